@@ -1,0 +1,363 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' Owner-drawn flat button with rounded corners. It tracks hover, mouse press and Space press
+''' itself, because the fill color is chosen from that state in OnPaint.
+''' </summary>
+Public Class VelbedorButton
+    Inherits Button
+
+    Private _cornerRadius As Integer = 9
+    Private _borderColor As Color = ThemeColors.Accent
+    Private mouseInside As Boolean
+    Private mousePressed As Boolean
+    Private keyboardPressed As Boolean
+
+    <Category("Velbedor"), DefaultValue(9)>
+    Public Property CornerRadius As Integer
+        Get
+            Return _cornerRadius
+        End Get
+        Set(value As Integer)
+            ' Negative radii become 0, which gives square corners.
+            _cornerRadius = Math.Max(0, value)
+            Invalidate()
+        End Set
+    End Property
+
+    <Category("Velbedor"), DesignerSerializationVisibility(DesignerSerializationVisibility.Visible)>
+    Public Property BorderColor As Color
+        Get
+            Return _borderColor
+        End Get
+        Set(value As Color)
+            _borderColor = value
+            Invalidate()
+        End Set
+    End Property
+
+    Public Sub New()
+        FlatStyle = FlatStyle.Flat
+        FlatAppearance.BorderSize = 0
+        UseVisualStyleBackColor = False
+        BackColor = ThemeColors.ButtonBackground
+        ForeColor = ThemeColors.TextPrimary
+        Font = New Font("Segoe UI Semibold", 11.0F)
+        Cursor = Cursors.Hand
+        DoubleBuffered = True
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw, True)
+    End Sub
+
+    Protected Overrides Sub OnPaint(e As PaintEventArgs)
+        ' The parent's background is painted first so the corners outside the rounded path show
+        ' the parent instead of a BackColor rectangle. This also clears buttons too small to draw.
+        PaintParentBackground(e)
+        If Width < 4 OrElse Height < 4 Then
+            Return
+        End If
+
+        e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+
+        ' For example, at 144 DPI the scale is 1.5, so a radius of 9 becomes 13 px and the outline
+        ' 2.25 px.
+        Dim dpiScale As Single = DeviceDpi / 96.0F
+        Dim fillColor As Color = BackColor
+        Dim outlineColor As Color = BorderColor
+        Dim textColor As Color = ForeColor
+
+        If Not Enabled Then
+            fillColor = ThemeColors.InputBackground
+            outlineColor = ThemeColors.Border
+            textColor = ThemeColors.TextDisabled
+        ElseIf keyboardPressed OrElse (mousePressed AndAlso mouseInside) Then
+            fillColor = ThemeColors.ButtonPressed
+        ElseIf mouseInside Then
+            fillColor = ThemeColors.ButtonHover
+        End If
+
+        Dim inset As Integer = 1
+        Using path As Drawing2D.GraphicsPath = GetRoundPath(
+                New Rectangle(inset, inset, Width - (inset * 2) - 1, Height - (inset * 2) - 1),
+                CInt(CornerRadius * dpiScale))
+            Using fillBrush As New SolidBrush(fillColor)
+                e.Graphics.FillPath(fillBrush, path)
+            End Using
+
+            Using borderPen As New Pen(outlineColor, Math.Max(1.0F, 1.5F * dpiScale))
+                e.Graphics.DrawPath(borderPen, path)
+            End Using
+        End Using
+
+        Dim textBounds As Rectangle = ClientRectangle
+        Dim flags As TextFormatFlags = TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine Or TextFormatFlags.EndEllipsis
+        If Not UseMnemonic Then
+            flags = flags Or TextFormatFlags.NoPrefix
+        ElseIf Not ShowKeyboardCues Then
+            flags = flags Or TextFormatFlags.HidePrefix
+        End If
+
+        If Image IsNot Nothing Then
+            Dim imageLeft As Integer = CInt(12.0F * dpiScale)
+            ' The image is 26 px scaled, but no taller than the height minus a 14 px margin, and
+            ' never below 1. A 36 px high button at 96 DPI gives min(26, 22) = 22.
+            Dim imageSize As Integer = Math.Max(1, Math.Min(CInt(26.0F * dpiScale), Height - CInt(14.0F * dpiScale)))
+            Dim imageBounds As New Rectangle(imageLeft, (Height - imageSize) \ 2, imageSize, imageSize)
+
+            If Enabled Then
+                e.Graphics.DrawImage(Image, imageBounds)
+            Else
+                ' DrawImageDisabled draws at the image's own size, so a copy resized to
+                ' imageBounds is drawn instead.
+                Using disabledImage As New Bitmap(Image, imageBounds.Size)
+                    ControlPaint.DrawImageDisabled(e.Graphics, disabledImage, imageBounds.X, imageBounds.Y, fillColor)
+                End Using
+            End If
+
+            Dim textLeft As Integer = imageBounds.Right + CInt(10.0F * dpiScale)
+            ' The right margin mirrors the left image padding.
+            textBounds = New Rectangle(textLeft, 0, Math.Max(1, Width - textLeft - imageLeft), Height)
+            flags = flags Or TextFormatFlags.Left
+        Else
+            flags = flags Or TextFormatFlags.HorizontalCenter
+        End If
+
+        TextRenderer.DrawText(e.Graphics, Text, Font, textBounds, textColor, flags)
+
+        If Enabled AndAlso Focused AndAlso ShowFocusCues Then
+            Dim focusInset As Integer = Math.Max(4, CInt(5.0F * dpiScale))
+            Dim focusBounds As Rectangle = ClientRectangle
+            focusBounds.Inflate(-focusInset, -focusInset)
+            If focusBounds.Width > 0 AndAlso focusBounds.Height > 0 Then
+                ControlPaint.DrawFocusRectangle(e.Graphics, focusBounds, ThemeColors.TextPrimary, fillColor)
+            End If
+        End If
+    End Sub
+
+    Protected Overrides Sub OnMouseEnter(e As EventArgs)
+        mouseInside = True
+        MyBase.OnMouseEnter(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnMouseLeave(e As EventArgs)
+        mouseInside = False
+        MyBase.OnMouseLeave(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
+        If Enabled AndAlso e.Button = MouseButtons.Left Then
+            mousePressed = True
+        End If
+
+        MyBase.OnMouseDown(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
+        If e.Button = MouseButtons.Left Then
+            mousePressed = False
+        End If
+
+        ' Hover is recomputed on release so it matches where the button was let go.
+        mouseInside = ClientRectangle.Contains(e.Location)
+        MyBase.OnMouseUp(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnMouseCaptureChanged(e As EventArgs)
+        ' Losing capture without a MouseUp would otherwise leave the button stuck looking pressed.
+        If Not Capture Then
+            mousePressed = False
+        End If
+
+        MyBase.OnMouseCaptureChanged(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
+        ' Only an unmodified Space starts a keyboard press. KeyUp clears it whatever the
+        ' modifiers, so the state cannot stick.
+        If Enabled AndAlso e.KeyCode = Keys.Space AndAlso e.Modifiers = Keys.None Then
+            keyboardPressed = True
+        End If
+
+        MyBase.OnKeyDown(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnKeyUp(e As KeyEventArgs)
+        If e.KeyCode = Keys.Space Then
+            keyboardPressed = False
+        End If
+
+        MyBase.OnKeyUp(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnGotFocus(e As EventArgs)
+        MyBase.OnGotFocus(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnLostFocus(e As EventArgs)
+        ' The matching KeyUp or MouseUp may go to another control once focus moves, so both press
+        ' flags are cleared here.
+        keyboardPressed = False
+        mousePressed = False
+        MyBase.OnLostFocus(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnEnabledChanged(e As EventArgs)
+        mousePressed = False
+        keyboardPressed = False
+        ' Hover is rebuilt from the cursor position after an enable change. IsHandleCreated guards
+        ' PointToClient before the window exists.
+        mouseInside = Enabled AndAlso IsHandleCreated AndAlso ClientRectangle.Contains(PointToClient(MousePosition))
+        MyBase.OnEnabledChanged(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnChangeUICues(e As UICuesEventArgs)
+        MyBase.OnChangeUICues(e)
+        Invalidate()
+    End Sub
+
+    Private Shared Function GetRoundPath(bounds As Rectangle, radius As Integer) As Drawing2D.GraphicsPath
+        Dim path As New Drawing2D.GraphicsPath()
+        ' The radius is clamped to half the shorter side so opposite arcs never overlap. A 20 px
+        ' tall path with radius 13 uses 10.
+        Dim r As Integer = Math.Max(0, Math.Min(radius, Math.Min(bounds.Width, bounds.Height) \ 2))
+
+        ' With a zero radius a plain rectangle is used, so no zero-size arcs are added.
+        If r = 0 Then
+            path.AddRectangle(bounds)
+            Return path
+        End If
+
+        Dim diameter As Integer = r * 2
+        path.AddArc(bounds.Left, bounds.Top, diameter, diameter, 180, 90)
+        path.AddArc(bounds.Right - diameter, bounds.Top, diameter, diameter, 270, 90)
+        path.AddArc(bounds.Right - diameter, bounds.Bottom - diameter, diameter, diameter, 0, 90)
+        path.AddArc(bounds.Left, bounds.Bottom - diameter, diameter, diameter, 90, 90)
+        path.CloseFigure()
+        Return path
+    End Function
+
+    Private Sub PaintParentBackground(e As PaintEventArgs)
+        If Parent Is Nothing Then
+            e.Graphics.Clear(ThemeColors.WindowBackground)
+            Return
+        End If
+
+        Dim state As Drawing2D.GraphicsState = e.Graphics.Save()
+        Try
+            ' Shifting by the button's location lets the parent paint its own coordinates. The
+            ' rectangle is given in parent coordinates for the same reason.
+            e.Graphics.TranslateTransform(-Left, -Top)
+            Dim rect As New Rectangle(Left, Top, Width, Height)
+            Using args As New PaintEventArgs(e.Graphics, rect)
+                InvokePaintBackground(Parent, args)
+            End Using
+        Finally
+            ' Restoring in Finally keeps later drawing from being offset even if the parent's
+            ' painting throws.
+            e.Graphics.Restore(state)
+        End Try
+    End Sub
+End Class
+
+''' <summary>
+''' Flat progress bar that keeps Minimum &lt;= Value &lt;= Maximum after every property set.
+''' </summary>
+Public Class VelbedorProgressBar
+    Inherits Control
+
+    Private _minimum As Integer = 0
+    Private _maximum As Integer = 100
+    Private _value As Integer = 0
+
+    Public Sub New()
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or
+                ControlStyles.OptimizedDoubleBuffer Or
+                ControlStyles.UserPaint Or
+                ControlStyles.ResizeRedraw, True)
+        BackColor = ThemeColors.InputBackground
+        ForeColor = ThemeColors.Accent
+        Size = New Size(300, 18)
+    End Sub
+
+    <DefaultValue(0)>
+    Public Property Minimum As Integer
+        Get
+            Return _minimum
+        End Get
+        Set(value As Integer)
+            ' Raising Minimum past Maximum pulls Maximum and Value up with it rather than
+            ' rejecting the value.
+            _minimum = value
+            If _maximum < _minimum Then _maximum = _minimum
+            If _value < _minimum Then _value = _minimum
+            Invalidate()
+        End Set
+    End Property
+
+    <DefaultValue(100)>
+    Public Property Maximum As Integer
+        Get
+            Return _maximum
+        End Get
+        Set(value As Integer)
+            ' A Maximum below Minimum is raised to Minimum.
+            _maximum = Math.Max(value, _minimum)
+            If _value > _maximum Then _value = _maximum
+            Invalidate()
+        End Set
+    End Property
+
+    <DefaultValue(0)>
+    Public Property Value As Integer
+        Get
+            Return _value
+        End Get
+        Set(newValue As Integer)
+            ' Out-of-range values are clamped, not rejected.
+            _value = Math.Max(_minimum, Math.Min(newValue, _maximum))
+            Invalidate()
+        End Set
+    End Property
+
+    Protected Overrides Sub OnPaint(e As PaintEventArgs)
+        MyBase.OnPaint(e)
+
+        ' DrawRectangle draws one pixel wider and taller than its rectangle, hence Width - 1 and
+        ' Height - 1.
+        Dim bounds As Rectangle = New Rectangle(0, 0, Width - 1, Height - 1)
+
+        Using backgroundBrush As New SolidBrush(ThemeColors.InputBackground)
+            e.Graphics.FillRectangle(backgroundBrush, bounds)
+        End Using
+
+        ' When Minimum equals Maximum the range is 0, so no fill is drawn and no division by zero
+        ' occurs.
+        Dim range As Integer = _maximum - _minimum
+        If range > 0 AndAlso _value > _minimum Then
+            Dim ratio As Double = CDbl(_value - _minimum) / CDbl(range)
+            ' The fill spans the inside of the 1 px border. Width 300 at Value 50 of 0..100 gives
+            ' 298 * 0.5 = 149 px.
+            Dim fillWidth As Integer = CInt((Width - 2) * ratio)
+            If fillWidth > 0 Then
+                Dim fillBounds As New Rectangle(1, 1, fillWidth, Math.Max(0, Height - 2))
+                Using fillBrush As New SolidBrush(ThemeColors.Accent)
+                    e.Graphics.FillRectangle(fillBrush, fillBounds)
+                End Using
+            End If
+        End If
+
+        Using borderPen As New Pen(ThemeColors.InputBorder)
+            e.Graphics.DrawRectangle(borderPen, bounds)
+        End Using
+    End Sub
+
+End Class

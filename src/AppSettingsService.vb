@@ -5,12 +5,12 @@ Imports System.Text.Json.Serialization
 
 Public NotInheritable Class AppSettingsService
 
-    Private Shared ReadOnly SettingsDirectory As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Velbedor Technologies", "Velbedor WoW Mover")
+    Friend Shared ReadOnly SettingsDirectory As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Velbedor Technologies", "Velbedor WoW Mover")
     Private Shared ReadOnly SettingsFilePath As String = Path.Combine(SettingsDirectory, "settings.json")
     ''' <summary>
     ''' Case-insensitive matching lets keys bind regardless of letter case.
     ''' </summary>
-    Private Shared ReadOnly JsonOptions As New JsonSerializerOptions() With {.WriteIndented = True, .PropertyNameCaseInsensitive = True}
+    Friend Shared ReadOnly JsonOptions As New JsonSerializerOptions() With {.WriteIndented = True, .PropertyNameCaseInsensitive = True}
 
     Private Sub New()
     End Sub

@@ -243,18 +243,18 @@ Public NotInheritable Class CopyEngine
                     ' The 1 MiB buffer (1,048,576 bytes) matches the stream buffer size.
                     Dim buffer(1048575) As Byte
                     Dim totalBytesRead As Long = 0
-                    Dim lastProgressTick As Long = Environment.TickCount64
+                    Dim lastProgressTick As Long = Environment.TickCount
 
                     While True
-                        Dim bytesRead As Integer = Await sourceStream.ReadAsync(buffer.AsMemory(0, buffer.Length), cancellationToken).ConfigureAwait(False)
+                        Dim bytesRead As Integer = Await sourceStream.ReadAsync(buffer, 0, buffer.Length, cancellationToken).ConfigureAwait(False)
                         If bytesRead = 0 Then
                             Exit While
                         End If
 
-                        Await destinationStream.WriteAsync(buffer.AsMemory(0, bytesRead), cancellationToken).ConfigureAwait(False)
+                        Await destinationStream.WriteAsync(buffer, 0, bytesRead, cancellationToken).ConfigureAwait(False)
                         totalBytesRead += bytesRead
 
-                        Dim currentTick As Long = Environment.TickCount64
+                        Dim currentTick As Long = Environment.TickCount
                         ' Mid-file progress is limited to one report per 100 ms. The report
                         ' after the loop always sends the final count.
                         If currentTick - lastProgressTick >= 100 Then
@@ -289,7 +289,7 @@ Public NotInheritable Class CopyEngine
             ' the new data is discarded and the existing file stays untouched.
             If File.Exists(destinationFile) Then
                 If overwrite Then
-                    File.Move(temporaryFile, destinationFile, True)
+                    File.Replace(temporaryFile, destinationFile, Nothing)
                 Else
                     File.Delete(temporaryFile)
                     Return
@@ -338,8 +338,8 @@ Public NotInheritable Class CopyEngine
                         While True
                             cancellationToken.ThrowIfCancellationRequested()
 
-                            Dim sourceBytesRead As Integer = Await sourceStream.ReadAsync(sourceBuffer.AsMemory(0, sourceBuffer.Length), cancellationToken).ConfigureAwait(False)
-                            Dim destinationBytesRead As Integer = Await destinationStream.ReadAsync(destinationBuffer.AsMemory(0, destinationBuffer.Length), cancellationToken).ConfigureAwait(False)
+                            Dim sourceBytesRead As Integer = Await sourceStream.ReadAsync(sourceBuffer, 0, sourceBuffer.Length, cancellationToken).ConfigureAwait(False)
+                            Dim destinationBytesRead As Integer = Await destinationStream.ReadAsync(destinationBuffer, 0, destinationBuffer.Length, cancellationToken).ConfigureAwait(False)
 
                             If sourceBytesRead <> destinationBytesRead Then
                                 Return False
@@ -350,7 +350,7 @@ Public NotInheritable Class CopyEngine
                                 Dim destinationHash() As Byte = destinationHasher.GetHashAndReset()
                                 ' Both SHA-256 digests are 32 bytes, and they are compared in
                                 ' full.
-                                Return CryptographicOperations.FixedTimeEquals(sourceHash, destinationHash)
+                                Return sourceHash.SequenceEqual(destinationHash)
                             End If
 
                             sourceHasher.AppendData(sourceBuffer, 0, sourceBytesRead)

@@ -57,7 +57,7 @@ Public NotInheritable Class CopyPlanService
         End If
 
         For Each directoryPath As String In directories
-            plan.Directories.Add(Path.GetRelativePath(sourcePath, directoryPath))
+            plan.Directories.Add(GetRelativePath(sourcePath, directoryPath))
         Next
         plan.Directories.Sort(StringComparer.OrdinalIgnoreCase)
 
@@ -65,7 +65,7 @@ Public NotInheritable Class CopyPlanService
             Dim sourceFile As New FileInfo(filePath)
             Dim item As New CopyPlanItem() With {
                 .SourcePath = sourceFile.FullName,
-                .RelativePath = Path.GetRelativePath(sourcePath, sourceFile.FullName),
+                .RelativePath = GetRelativePath(sourcePath, sourceFile.FullName),
                 .Size = sourceFile.Length
             }
             plan.Files.Add(item)
@@ -101,6 +101,14 @@ Public NotInheritable Class CopyPlanService
         Next
     End Sub
 
+    ''' <summary>
+    ''' The part of a path below the source folder, for example "_retail_\Wow.exe".
+    ''' </summary>
+    Private Shared Function GetRelativePath(sourcePath As String, fullPath As String) As String
+        Dim sourcePrefix As String = Path.GetFullPath(sourcePath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+        Return Path.GetFullPath(fullPath).Substring(sourcePrefix.Length)
+    End Function
+
     Private Shared Sub AddFile(filePath As String, files As HashSet(Of String))
         If File.Exists(filePath) Then files.Add(filePath)
     End Sub
@@ -111,16 +119,9 @@ Public NotInheritable Class CopyPlanService
         End If
 
         ' Recursion is done by hand so each entry's attributes are checked before descending.
-        ' AttributesToSkip None keeps hidden and system entries. An inaccessible entry throws
-        ' rather than being silently left out.
-        Dim enumerationOptions As New EnumerationOptions() With {
-            .RecurseSubdirectories = False,
-            .IgnoreInaccessible = False,
-            .ReturnSpecialDirectories = False,
-            .AttributesToSkip = FileAttributes.None
-        }
-
-        For Each entryPath As String In Directory.EnumerateFileSystemEntries(directoryPath, "*", enumerationOptions)
+        ' One level is listed at a time, hidden and system entries included. An inaccessible
+        ' entry throws rather than being silently left out.
+        For Each entryPath As String In Directory.EnumerateFileSystemEntries(directoryPath)
             Dim attributes As FileAttributes = File.GetAttributes(entryPath)
             ' A link anywhere in the tree aborts the whole plan instead of being followed.
             If (attributes And FileAttributes.ReparsePoint) <> 0 Then

@@ -1,6 +1,296 @@
 Imports System.ComponentModel
 
 ''' <summary>
+''' The main window: a source folder, the copy options, six destination rows and the copy itself.
+''' </summary>
+Public Class MainForm
+    Inherits Form
+
+    Private Const DestinationRowCount As Integer = 6
+
+    Friend ReadOnly txtSource As New TextBox()
+    Friend ReadOnly btnBrowseSource As New VelbedorButton()
+    Friend ReadOnly chkCopyAddOns As New CheckBox()
+    Friend ReadOnly chkCopyWtf As New CheckBox()
+    Friend ReadOnly chkEntireSource As New CheckBox()
+    Friend ReadOnly chkCreateWorldOfWarcraftFolder As New CheckBox()
+    Friend ReadOnly chkOverwriteExisting As New CheckBox()
+    Friend ReadOnly txtDestinations(DestinationRowCount - 1) As TextBox
+    Friend ReadOnly btnBrowseDestinations(DestinationRowCount - 1) As VelbedorButton
+    Friend ReadOnly chkSkipDestinations(DestinationRowCount - 1) As CheckBox
+    Friend ReadOnly lblDestinationStates(DestinationRowCount - 1) As Label
+    Friend ReadOnly lblEdition As New Label()
+    Friend ReadOnly lblPlan As New Label()
+    Friend ReadOnly lblProgress As New Label()
+    Friend ReadOnly progressBar As New VelbedorProgressBar()
+    Friend ReadOnly btnStartCopy As New VelbedorButton()
+    Friend ReadOnly btnCancelCopy As New VelbedorButton()
+    ''' <summary>
+    ''' Holds every input, so one switch locks them all while a copy runs.
+    ''' </summary>
+    Private ReadOnly pnlInputs As New Panel()
+
+    Private ReadOnly accountService As VelbedorAccountService
+    Private entitlements As New ProductEntitlements()
+    ''' <summary>
+    ''' The advanced options are kept from the settings and saved with them again.
+    ''' </summary>
+    Private preserveTimestamps As Boolean
+    Private preserveAttributes As Boolean
+    Private verifyCopiedFiles As Boolean
+    ''' <summary>
+    ''' Not Nothing only while a copy runs.
+    ''' </summary>
+    Private copyCancellation As Threading.CancellationTokenSource
+
+    Public Sub New()
+        accountService = New VelbedorAccountService(New VelbedorAccountStore(), New HttpClient(), Function() DateTimeOffset.UtcNow)
+        SuspendLayout()
+        Text = "Velbedor WoW Mover"
+        StartPosition = FormStartPosition.CenterScreen
+        FormBorderStyle = FormBorderStyle.FixedSingle
+        MaximizeBox = False
+        ClientSize = New Size(920, 700)
+        BackColor = ThemeColors.WindowBackground
+        ForeColor = ThemeColors.TextPrimary
+        Font = New Font("Segoe UI", 9.5F)
+        BuildInterface()
+        AutoScaleDimensions = New SizeF(96.0F, 96.0F)
+        AutoScaleMode = AutoScaleMode.Dpi
+        ResumeLayout(True)
+        ApplyEntitlements(New ProductEntitlements With {.IsSupporter = accountService.GetStatus().IsSupporter})
+    End Sub
+
+    Private Sub BuildInterface()
+        Controls.Add(New Label() With {.Text = "Velbedor WoW Mover", .AutoSize = True, .Font = New Font("Segoe UI Semibold", 20.0F), .Location = New Point(22, 14)})
+        lblEdition.SetBounds(26, 58, 300, 24)
+        lblEdition.Font = New Font("Segoe UI Semibold", 11.0F)
+        lblEdition.ForeColor = ThemeColors.Accent
+        Controls.Add(lblEdition)
+
+        pnlInputs.SetBounds(0, 130, 920, 440)
+        Controls.Add(pnlInputs)
+        AddLabel("Source folder", 24, 0)
+        txtSource.SetBounds(24, 24, 740, 27)
+        ConfigureButton(btnBrowseSource, "Browse", 776, 20, 120, pnlInputs)
+        AddHandler btnBrowseSource.Click, Sub(a, e) BrowseFolder(txtSource)
+
+        ConfigureCheckBox(chkCopyAddOns, "Copy AddOns", 24, 64)
+        ConfigureCheckBox(chkCopyWtf, "Copy WTF", 200, 64)
+        ConfigureCheckBox(chkEntireSource, "Copy the entire source", 376, 64)
+        ConfigureCheckBox(chkCreateWorldOfWarcraftFolder, "Create a ""World of Warcraft"" folder in each destination", 24, 94)
+        ConfigureCheckBox(chkOverwriteExisting, "Overwrite existing files", 496, 94)
+
+        AddLabel("Destinations", 24, 136)
+        For index As Integer = 0 To DestinationRowCount - 1
+            Dim rowTop As Integer = 164 + (index * 44)
+            Dim pathBox As New TextBox()
+            AddLabel((index + 1).ToString(), 24, rowTop + 3)
+            pathBox.SetBounds(48, rowTop, 560, 27)
+            txtDestinations(index) = pathBox
+            btnBrowseDestinations(index) = New VelbedorButton()
+            ConfigureButton(btnBrowseDestinations(index), "Browse", 620, rowTop - 4, 100, pnlInputs)
+            AddHandler btnBrowseDestinations(index).Click, Sub(a, e) BrowseFolder(pathBox)
+            chkSkipDestinations(index) = New CheckBox()
+            ConfigureCheckBox(chkSkipDestinations(index), "Skip", 732, rowTop)
+            lblDestinationStates(index) = AddLabel(String.Empty, 800, rowTop + 3)
+            lblDestinationStates(index).AutoSize = False
+            lblDestinationStates(index).Size = New Size(110, 22)
+        Next
+        For Each textBox As TextBox In txtDestinations.Concat({txtSource})
+            textBox.BackColor = ThemeColors.InputBackground
+            textBox.ForeColor = ThemeColors.TextPrimary
+            textBox.BorderStyle = BorderStyle.FixedSingle
+            pnlInputs.Controls.Add(textBox)
+        Next
+
+        lblPlan.SetBounds(24, 580, 872, 22)
+        lblPlan.ForeColor = ThemeColors.TextSecondary
+        progressBar.SetBounds(24, 608, 872, 18)
+        progressBar.Maximum = 1000
+        lblProgress.SetBounds(24, 632, 872, 22)
+        lblProgress.ForeColor = ThemeColors.TextSecondary
+        lblProgress.AutoEllipsis = True
+        Controls.AddRange(New Control() {lblPlan, progressBar, lblProgress})
+        ConfigureButton(btnStartCopy, "Start Copy", 656, 652, 130, Me)
+        ConfigureButton(btnCancelCopy, "Cancel", 796, 652, 100, Me)
+        btnCancelCopy.Enabled = False
+        AddHandler btnStartCopy.Click, AddressOf StartCopyClicked
+        ' The null-conditional covers a click that lands after the copy has ended.
+        AddHandler btnCancelCopy.Click, Sub(a, e) copyCancellation?.Cancel()
+        AddHandler Load, AddressOf MainFormLoad
+        AddHandler FormClosing, AddressOf MainFormClosing
+    End Sub
+
+    Private Function AddLabel(caption As String, left As Integer, top As Integer) As Label
+        Dim label As New Label() With {.Text = caption, .AutoSize = True, .Location = New Point(left, top), .ForeColor = ThemeColors.TextSecondary}
+        pnlInputs.Controls.Add(label)
+        Return label
+    End Function
+
+    Private Sub ConfigureCheckBox(checkBox As CheckBox, caption As String, left As Integer, top As Integer)
+        checkBox.Text = caption
+        checkBox.AutoSize = True
+        checkBox.Location = New Point(left, top)
+        checkBox.ForeColor = ThemeColors.TextPrimary
+        pnlInputs.Controls.Add(checkBox)
+    End Sub
+
+    Private Shared Sub ConfigureButton(button As VelbedorButton, caption As String, left As Integer, top As Integer, width As Integer, container As Control)
+        button.Text = caption
+        button.SetBounds(left, top, width, 36)
+        button.Font = New Font("Segoe UI Semibold", 9.0F)
+        container.Controls.Add(button)
+    End Sub
+
+    ''' <summary>
+    ''' Shows the edition and enables only the destination rows that it allows.
+    ''' </summary>
+    Friend Sub ApplyEntitlements(value As ProductEntitlements)
+        entitlements = value
+        lblEdition.Text = value.EditionName
+        For index As Integer = 0 To DestinationRowCount - 1
+            Dim allowed As Boolean = index < value.MaximumDestinations
+            txtDestinations(index).Enabled = allowed
+            btnBrowseDestinations(index).Enabled = allowed
+            chkSkipDestinations(index).Enabled = allowed
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Messages go through here, so that tests can answer them.
+    ''' </summary>
+    Friend Overridable Function ShowMessage(message As String, buttons As MessageBoxButtons, icon As MessageBoxIcon) As DialogResult
+        Return MessageBox.Show(Me, message, Text, buttons, icon)
+    End Function
+
+    Private Sub BrowseFolder(target As TextBox)
+        Using dialog As New FolderBrowserDialog() With {.SelectedPath = target.Text}
+            If dialog.ShowDialog(Me) = DialogResult.OK Then target.Text = dialog.SelectedPath
+        End Using
+    End Sub
+
+    Private Sub MainFormLoad(sender As Object, e As EventArgs)
+        Dim settings As AppSettings = AppSettingsService.Load()
+        txtSource.Text = settings.SourcePath
+        chkCopyAddOns.Checked = settings.CopyAddOns
+        chkCopyWtf.Checked = settings.CopyWtf
+        chkEntireSource.Checked = settings.EntireSource
+        chkCreateWorldOfWarcraftFolder.Checked = settings.CreateWorldOfWarcraftFolder
+        chkOverwriteExisting.Checked = settings.OverwriteExisting
+        preserveTimestamps = settings.PreserveTimestamps
+        preserveAttributes = settings.PreserveAttributes
+        verifyCopiedFiles = settings.VerifyCopiedFiles
+        For index As Integer = 0 To DestinationRowCount - 1
+            Dim destinationNumber As Integer = index + 1
+            Dim destination As DestinationSettings = If(settings.Destinations.FirstOrDefault(Function(saved) saved IsNot Nothing AndAlso saved.DestinationNumber = destinationNumber), New DestinationSettings())
+            txtDestinations(index).Text = destination.DestinationPath
+            chkSkipDestinations(index).Checked = destination.SkipDestination
+        Next
+    End Sub
+
+    Private Sub MainFormClosing(sender As Object, e As FormClosingEventArgs)
+        Dim settings As New AppSettings With {
+            .SourcePath = txtSource.Text,
+            .CopyAddOns = chkCopyAddOns.Checked,
+            .CopyWtf = chkCopyWtf.Checked,
+            .EntireSource = chkEntireSource.Checked,
+            .CreateWorldOfWarcraftFolder = chkCreateWorldOfWarcraftFolder.Checked,
+            .OverwriteExisting = chkOverwriteExisting.Checked,
+            .PreserveTimestamps = preserveTimestamps,
+            .PreserveAttributes = preserveAttributes,
+            .VerifyCopiedFiles = verifyCopiedFiles
+        }
+        For index As Integer = 0 To DestinationRowCount - 1
+            settings.Destinations.Add(New DestinationSettings With {.DestinationNumber = index + 1, .DestinationPath = txtDestinations(index).Text, .SkipDestination = chkSkipDestinations(index).Checked})
+        Next
+        Try
+            AppSettingsService.Save(settings)
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            ShowMessage("The settings could not be saved: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    Private Async Sub StartCopyClicked(sender As Object, e As EventArgs)
+        If copyCancellation IsNot Nothing Then Return
+
+        ' The rows in use: not skipped, a path given, and within the edition's limit.
+        Dim destinations As New List(Of CopyDestination)
+        Dim stateLabels As New Dictionary(Of String, Label)
+        For index As Integer = 0 To Math.Min(entitlements.MaximumDestinations, DestinationRowCount) - 1
+            lblDestinationStates(index).Text = String.Empty
+            Dim selectedPath As String = txtDestinations(index).Text.Trim()
+            If chkSkipDestinations(index).Checked OrElse selectedPath = String.Empty Then Continue For
+            Dim destination As New CopyDestination With {
+                .SelectedPath = selectedPath,
+                .CreateWorldOfWarcraftFolder = chkCreateWorldOfWarcraftFolder.Checked,
+                .TargetPath = If(chkCreateWorldOfWarcraftFolder.Checked, Path.Combine(selectedPath, "World of Warcraft"), selectedPath)
+            }
+            destinations.Add(destination)
+            stateLabels(destination.TargetPath) = lblDestinationStates(index)
+        Next
+
+        Dim sourcePath As String = txtSource.Text.Trim()
+        Dim copyAddOns As Boolean = chkCopyAddOns.Checked
+        Dim copyWtf As Boolean = chkCopyWtf.Checked
+        Dim entireSource As Boolean = chkEntireSource.Checked
+        Dim overwriteExisting As Boolean = chkOverwriteExisting.Checked
+        Dim advanced As Boolean = entitlements.AdvancedOptionsEnabled
+        copyCancellation = New Threading.CancellationTokenSource()
+        SetCopying(True)
+        Try
+            lblPlan.Text = "Building the copy plan..."
+            Dim plan As CopyPlan = Await Task.Run(Function() CopyPlanService.BuildPlan(sourcePath, copyAddOns, copyWtf, entireSource, destinations, overwriteExisting))
+            lblPlan.Text = $"Plan: {plan.FileCount} files ({FormatSize(plan.TotalBytes)}), {plan.FilesToCopy} to copy, {plan.FilesSkipped} already there."
+            Dim result As CopyResult = Await CopyEngine.ExecuteAsync(plan,
+                New Progress(Of CopyProgressInfo)(AddressOf ShowProgress),
+                copyCancellation.Token,
+                New Progress(Of DestinationCopyStatus)(Sub(status) stateLabels(status.TargetPath).Text = status.State.ToString()),
+                advanced AndAlso preserveTimestamps,
+                advanced AndAlso preserveAttributes,
+                advanced AndAlso verifyCopiedFiles)
+            ShowResult(result)
+        Catch ex As OperationCanceledException
+            ShowMessage("The copy was cancelled.", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Catch ex As Exception
+            ShowMessage(ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            copyCancellation.Dispose()
+            copyCancellation = Nothing
+            SetCopying(False)
+        End Try
+    End Sub
+
+    Private Sub SetCopying(copying As Boolean)
+        pnlInputs.Enabled = Not copying
+        btnStartCopy.Enabled = Not copying
+        btnCancelCopy.Enabled = copying
+    End Sub
+
+    Private Sub ShowProgress(info As CopyProgressInfo)
+        ' Bytes give the bar its position; when nothing is left to copy, files do.
+        progressBar.Value = CInt(If(info.TotalBytes > 0, info.BytesCompleted * 1000 \ info.TotalBytes, If(info.TotalFiles > 0, info.FilesCompleted * 1000 \ info.TotalFiles, 0)))
+        lblProgress.Text = $"{info.CurrentFile} - {info.FilesCompleted} of {info.TotalFiles} files"
+    End Sub
+
+    Private Sub ShowResult(result As CopyResult)
+        Dim message As String = If(result.WasCancelled, "The copy was cancelled.", "The copy has finished.") & Environment.NewLine &
+            $"Copied: {result.FilesCopied}, skipped: {result.FilesSkipped}, failed: {result.FilesFailed}."
+        If result.Errors.Count > 0 Then
+            message &= Environment.NewLine & Environment.NewLine & String.Join(Environment.NewLine, result.Errors.Take(10))
+            If result.Errors.Count > 10 Then message &= Environment.NewLine & $"...and {result.Errors.Count - 10} more."
+        End If
+        ShowMessage(message, MessageBoxButtons.OK, If(result.Succeeded, MessageBoxIcon.Information, MessageBoxIcon.Warning))
+    End Sub
+
+    Private Shared Function FormatSize(bytes As Long) As String
+        If bytes >= 1073741824 Then Return (bytes / 1073741824.0).ToString("0.0") & " GB"
+        If bytes >= 1048576 Then Return (bytes / 1048576.0).ToString("0.0") & " MB"
+        Return (bytes / 1024.0).ToString("0.0") & " KB"
+    End Function
+End Class
+
+''' <summary>
 ''' Owner-drawn flat button with rounded corners. It tracks hover, mouse press and Space press
 ''' itself, because the fill color is chosen from that state in OnPaint.
 ''' </summary>
@@ -60,7 +350,7 @@ Public Class VelbedorButton
 
         ' For example, at 144 DPI the scale is 1.5, so a radius of 9 becomes 13 px and the outline
         ' 2.25 px.
-        Dim dpiScale As Single = DeviceDpi / 96.0F
+        Dim dpiScale As Single = e.Graphics.DpiX / 96.0F
         Dim fillColor As Color = BackColor
         Dim outlineColor As Color = BorderColor
         Dim textColor As Color = ForeColor

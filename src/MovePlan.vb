@@ -101,3 +101,11 @@ Public Class DestinationCopyStatus
 
     Public Property State As DestinationCopyState
 End Class
+
+Public Enum DestinationCopyState
+    Copying
+    Completed
+    Warning
+    Failed
+    Cancelled
+End Enum

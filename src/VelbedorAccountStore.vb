@@ -49,7 +49,7 @@ Public NotInheritable Class VelbedorAccountStore
                 Return session
             Finally
                 ' Wipes the decrypted JSON even when deserialization throws.
-                CryptographicOperations.ZeroMemory(plainBytes)
+                Array.Clear(plainBytes, 0, plainBytes.Length)
             End Try
         Catch ex As IOException
             Return New VelbedorAccountSession()
@@ -74,7 +74,7 @@ Public NotInheritable Class VelbedorAccountStore
         Try
             encryptedBytes = ProtectedData.Protect(plainBytes, Entropy, DataProtectionScope.CurrentUser)
         Finally
-            CryptographicOperations.ZeroMemory(plainBytes)
+            Array.Clear(plainBytes, 0, plainBytes.Length)
         End Try
 
         Directory.CreateDirectory(Path.GetDirectoryName(accountFilePath))
@@ -89,7 +89,7 @@ Public NotInheritable Class VelbedorAccountStore
             End Using
 
             ' Replacing in one move means readers never see a half-written file.
-            File.Move(temporaryFilePath, accountFilePath, True)
+            If File.Exists(accountFilePath) Then File.Replace(temporaryFilePath, accountFilePath, Nothing) Else File.Move(temporaryFilePath, accountFilePath)
         Finally
             ' Cleanup errors are swallowed so any earlier exception still propagates.
             Try

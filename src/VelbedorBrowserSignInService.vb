@@ -22,11 +22,11 @@ Public NotInheritable Class VelbedorBrowserSignInService
     End Sub
 
     Public Shared Async Function SignInAsync(cancellationToken As CancellationToken) As Task(Of VelbedorAccountSession)
-        Dim verifier = Base64Url(RandomNumberGenerator.GetBytes(32))
+        Dim verifier = Base64Url(RandomBytes(32))
         ' The browser gets only this SHA-256 challenge. The verifier stays in memory until the
         ' code exchange. 32 random bytes encode to a 43-character verifier.
-        Dim challenge = Base64Url(SHA256.HashData(Encoding.ASCII.GetBytes(verifier)))
-        Dim expectedState = Base64Url(RandomNumberGenerator.GetBytes(32))
+        Dim challenge = Base64Url(SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(verifier)))
+        Dim expectedState = Base64Url(RandomBytes(32))
         ' Port 0 lets the system pick a free loopback port. The chosen port is read after
         ' Start and built into the redirect URI.
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
@@ -64,7 +64,7 @@ Public NotInheritable Class VelbedorBrowserSignInService
         If String.IsNullOrEmpty(request) OrElse request.Length > 8192 Then Return False
 
         Dim lines = request.Split({vbCrLf}, StringSplitOptions.None)
-        Dim parts = lines(0).Split(" "c, StringSplitOptions.None)
+        Dim parts = lines(0).Split({" "c}, StringSplitOptions.None)
         If parts.Length <> 3 OrElse parts(0) <> "GET" OrElse (parts(2) <> "HTTP/1.1" AndAlso parts(2) <> "HTTP/1.0") OrElse Not parts(1).StartsWith("/velbedor/callback?", StringComparison.Ordinal) Then Return False
 
         Dim hostCount = 0
@@ -81,7 +81,7 @@ Public NotInheritable Class VelbedorBrowserSignInService
 
         Dim values As New Dictionary(Of String, String)(StringComparer.Ordinal)
         Try
-            For Each pair In parts(1).Substring("/velbedor/callback?".Length).Split("&"c, StringSplitOptions.None)
+            For Each pair In parts(1).Substring("/velbedor/callback?".Length).Split({"&"c}, StringSplitOptions.None)
                 Dim separator = pair.IndexOf("="c)
                 ' A value of 0 means an empty key and -1 means no "=". Both reject the
                 ' request.
@@ -91,7 +91,8 @@ Public NotInheritable Class VelbedorBrowserSignInService
                 Dim key = Uri.UnescapeDataString(pair.Substring(0, separator).Replace("+", " "))
                 Dim value = Uri.UnescapeDataString(pair.Substring(separator + 1).Replace("+", " "))
                 ' A duplicate key rejects the whole request instead of picking one value.
-                If Not values.TryAdd(key, value) Then Return False
+                If values.ContainsKey(key) Then Return False
+                values.Add(key, value)
             Next
         Catch ex As UriFormatException
             Return False
@@ -122,7 +123,12 @@ Public NotInheritable Class VelbedorBrowserSignInService
     Friend Shared Async Function WaitForCodeAsync(listener As TcpListener, port As Integer, expectedState As String, cancellationToken As CancellationToken) As Task(Of String)
         While True
             cancellationToken.ThrowIfCancellationRequested()
-            Using client = Await listener.AcceptTcpClientAsync(cancellationToken)
+            ' net48 has no cancellable accept: the wait ends when the token is cancelled, and the
+            ' pending accept ends when SignInAsync stops the listener.
+            Dim acceptTask = listener.AcceptTcpClientAsync()
+            Await Task.WhenAny(acceptTask, Task.Delay(Timeout.Infinite, cancellationToken))
+            cancellationToken.ThrowIfCancellationRequested()
+            Using client = Await acceptTask
                 Using stream = client.GetStream()
                     Using requestDeadline = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
                         ' Each connection gets 5 seconds to send headers and take its reply,
@@ -267,7 +273,7 @@ Public NotInheritable Class VelbedorBrowserSignInService
     End Function
 
     Friend Shared Async Function ReadLimitedResponseAsync(response As HttpResponseMessage, cancellationToken As CancellationToken) As Task(Of String)
-        Using stream = Await response.Content.ReadAsStreamAsync(cancellationToken)
+        Using stream = Await response.Content.ReadAsStreamAsync()
             Using memory As New MemoryStream()
                 Dim buffer(1023) As Byte
                 While True
@@ -283,6 +289,14 @@ Public NotInheritable Class VelbedorBrowserSignInService
                 Return Encoding.UTF8.GetString(memory.ToArray())
             End Using
         End Using
+    End Function
+
+    Private Shared Function RandomBytes(count As Integer) As Byte()
+        Dim bytes(count - 1) As Byte
+        Using generator = RandomNumberGenerator.Create()
+            generator.GetBytes(bytes)
+        End Using
+        Return bytes
     End Function
 
     Private Shared Function Base64Url(bytes As Byte()) As String

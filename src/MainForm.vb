@@ -25,6 +25,12 @@ Public Class MainForm
     Friend ReadOnly progressBar As New VelbedorProgressBar()
     Friend ReadOnly btnStartCopy As New VelbedorButton()
     Friend ReadOnly btnCancelCopy As New VelbedorButton()
+    Friend ReadOnly cmbProfiles As New ComboBox()
+    Friend ReadOnly btnLoadProfile As New VelbedorButton()
+    Friend ReadOnly btnSaveProfile As New VelbedorButton()
+    Friend ReadOnly btnRenameProfile As New VelbedorButton()
+    Friend ReadOnly btnDeleteProfile As New VelbedorButton()
+    Friend ReadOnly btnAdvancedOptions As New VelbedorButton()
     ''' <summary>
     ''' Holds every input, so one switch locks them all while a copy runs.
     ''' </summary>
@@ -68,22 +74,39 @@ Public Class MainForm
         lblEdition.ForeColor = ThemeColors.Accent
         Controls.Add(lblEdition)
 
-        pnlInputs.SetBounds(0, 130, 920, 440)
+        pnlInputs.SetBounds(0, 80, 920, 490)
         Controls.Add(pnlInputs)
-        AddLabel("Source folder", 24, 0)
-        txtSource.SetBounds(24, 24, 740, 27)
-        ConfigureButton(btnBrowseSource, "Browse", 776, 20, 120, pnlInputs)
+        AddLabel("Profile", 24, 10)
+        cmbProfiles.SetBounds(84, 6, 240, 27)
+        cmbProfiles.DropDownStyle = ComboBoxStyle.DropDownList
+        cmbProfiles.BackColor = ThemeColors.InputBackground
+        cmbProfiles.ForeColor = ThemeColors.TextPrimary
+        pnlInputs.Controls.Add(cmbProfiles)
+        ConfigureButton(btnLoadProfile, "Load", 336, 2, 80, pnlInputs)
+        ConfigureButton(btnSaveProfile, "Save", 424, 2, 80, pnlInputs)
+        ConfigureButton(btnRenameProfile, "Rename", 512, 2, 90, pnlInputs)
+        ConfigureButton(btnDeleteProfile, "Delete", 610, 2, 84, pnlInputs)
+        ConfigureButton(btnAdvancedOptions, "Advanced Options", 746, 2, 150, pnlInputs)
+        AddHandler btnLoadProfile.Click, AddressOf LoadProfileClicked
+        AddHandler btnSaveProfile.Click, AddressOf SaveProfileClicked
+        AddHandler btnRenameProfile.Click, AddressOf RenameProfileClicked
+        AddHandler btnDeleteProfile.Click, AddressOf DeleteProfileClicked
+        AddHandler btnAdvancedOptions.Click, AddressOf AdvancedOptionsClicked
+
+        AddLabel("Source folder", 24, 50)
+        txtSource.SetBounds(24, 74, 740, 27)
+        ConfigureButton(btnBrowseSource, "Browse", 776, 70, 120, pnlInputs)
         AddHandler btnBrowseSource.Click, Sub(a, e) BrowseFolder(txtSource)
 
-        ConfigureCheckBox(chkCopyAddOns, "Copy AddOns", 24, 64)
-        ConfigureCheckBox(chkCopyWtf, "Copy WTF", 200, 64)
-        ConfigureCheckBox(chkEntireSource, "Copy the entire source", 376, 64)
-        ConfigureCheckBox(chkCreateWorldOfWarcraftFolder, "Create a ""World of Warcraft"" folder in each destination", 24, 94)
-        ConfigureCheckBox(chkOverwriteExisting, "Overwrite existing files", 496, 94)
+        ConfigureCheckBox(chkCopyAddOns, "Copy AddOns", 24, 114)
+        ConfigureCheckBox(chkCopyWtf, "Copy WTF", 200, 114)
+        ConfigureCheckBox(chkEntireSource, "Copy the entire source", 376, 114)
+        ConfigureCheckBox(chkCreateWorldOfWarcraftFolder, "Create a ""World of Warcraft"" folder in each destination", 24, 144)
+        ConfigureCheckBox(chkOverwriteExisting, "Overwrite existing files", 496, 144)
 
-        AddLabel("Destinations", 24, 136)
+        AddLabel("Destinations", 24, 186)
         For index As Integer = 0 To DestinationRowCount - 1
-            Dim rowTop As Integer = 164 + (index * 44)
+            Dim rowTop As Integer = 214 + (index * 44)
             Dim pathBox As New TextBox()
             AddLabel((index + 1).ToString(), 24, rowTop + 3)
             pathBox.SetBounds(48, rowTop, 560, 27)
@@ -144,11 +167,15 @@ Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Shows the edition and enables only the destination rows that it allows.
+    ''' Shows the edition and enables only the destination rows and features that it allows.
     ''' </summary>
     Friend Sub ApplyEntitlements(value As ProductEntitlements)
         entitlements = value
         lblEdition.Text = value.EditionName
+        For Each profileControl As Control In {cmbProfiles, btnLoadProfile, btnSaveProfile, btnRenameProfile, btnDeleteProfile}
+            profileControl.Enabled = value.ProfilesEnabled
+        Next
+        btnAdvancedOptions.Enabled = value.AdvancedOptionsEnabled
         For index As Integer = 0 To DestinationRowCount - 1
             Dim allowed As Boolean = index < value.MaximumDestinations
             txtDestinations(index).Enabled = allowed
@@ -164,6 +191,13 @@ Public Class MainForm
         Return MessageBox.Show(Me, message, Text, buttons, icon)
     End Function
 
+    ''' <summary>
+    ''' Dialogs are shown through here, so that tests can answer them.
+    ''' </summary>
+    Friend Overridable Function ShowDialogBox(dialog As Form) As DialogResult
+        Return dialog.ShowDialog(Me)
+    End Function
+
     Private Sub BrowseFolder(target As TextBox)
         Using dialog As New FolderBrowserDialog() With {.SelectedPath = target.Text}
             If dialog.ShowDialog(Me) = DialogResult.OK Then target.Text = dialog.SelectedPath
@@ -171,7 +205,11 @@ Public Class MainForm
     End Sub
 
     Private Sub MainFormLoad(sender As Object, e As EventArgs)
-        Dim settings As AppSettings = AppSettingsService.Load()
+        FillWindow(AppSettingsService.Load())
+        RunProfileAction(Sub() RefreshProfiles(Nothing))
+    End Sub
+
+    Private Sub FillWindow(settings As AppSettings)
         txtSource.Text = settings.SourcePath
         chkCopyAddOns.Checked = settings.CopyAddOns
         chkCopyWtf.Checked = settings.CopyWtf
@@ -190,6 +228,14 @@ Public Class MainForm
     End Sub
 
     Private Sub MainFormClosing(sender As Object, e As FormClosingEventArgs)
+        Try
+            AppSettingsService.Save(CurrentSettings())
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            ShowMessage("The settings could not be saved: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    Private Function CurrentSettings() As AppSettings
         Dim settings As New AppSettings With {
             .SourcePath = txtSource.Text,
             .CopyAddOns = chkCopyAddOns.Checked,
@@ -204,10 +250,78 @@ Public Class MainForm
         For index As Integer = 0 To DestinationRowCount - 1
             settings.Destinations.Add(New DestinationSettings With {.DestinationNumber = index + 1, .DestinationPath = txtDestinations(index).Text, .SkipDestination = chkSkipDestinations(index).Checked})
         Next
+        Return settings
+    End Function
+
+    Private Sub AdvancedOptionsClicked(sender As Object, e As EventArgs)
+        Using dialog As New AdvancedOptionsForm(preserveTimestamps, preserveAttributes, verifyCopiedFiles)
+            ' The dialog's values follow its check boxes even after Cancel, so only OK keeps them.
+            If ShowDialogBox(dialog) <> DialogResult.OK Then Return
+            preserveTimestamps = dialog.PreserveTimestamps
+            preserveAttributes = dialog.PreserveAttributes
+            verifyCopiedFiles = dialog.VerifyCopiedFiles
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A profile holds the same fields as the settings under the same names, so each is made from
+    ''' the other through their JSON form.
+    ''' </summary>
+    Private Sub SaveProfileClicked(sender As Object, e As EventArgs)
+        Using dialog As New ProfileNameForm()
+            If ShowDialogBox(dialog) <> DialogResult.OK Then Return
+            RunProfileAction(Sub()
+                                 Dim profile = JsonSerializer.Deserialize(Of MoverProfile)(JsonSerializer.Serialize(CurrentSettings()))
+                                 profile.Name = dialog.ProfileName
+                                 ProfileService.Save(profile)
+                                 RefreshProfiles(profile.Name)
+                             End Sub)
+        End Using
+    End Sub
+
+    Private Sub LoadProfileClicked(sender As Object, e As EventArgs)
+        RunProfileAction(Sub() FillWindow(JsonSerializer.Deserialize(Of AppSettings)(JsonSerializer.Serialize(ProfileService.Load(ChosenProfile())))))
+    End Sub
+
+    Private Sub RenameProfileClicked(sender As Object, e As EventArgs)
+        RunProfileAction(Sub()
+                             Dim oldName = ChosenProfile()
+                             Using dialog As New ProfileNameForm(oldName)
+                                 If ShowDialogBox(dialog) <> DialogResult.OK Then Return
+                                 ProfileService.Rename(oldName, dialog.ProfileName)
+                                 RefreshProfiles(dialog.ProfileName)
+                             End Using
+                         End Sub)
+    End Sub
+
+    Private Sub DeleteProfileClicked(sender As Object, e As EventArgs)
+        RunProfileAction(Sub()
+                             Dim name = ChosenProfile()
+                             If ShowMessage($"Delete the profile '{name}'?", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+                             ProfileService.Delete(name)
+                             RefreshProfiles(Nothing)
+                         End Sub)
+    End Sub
+
+    Private Function ChosenProfile() As String
+        If cmbProfiles.SelectedItem Is Nothing Then Throw New ArgumentException("Choose a profile first.")
+        Return CStr(cmbProfiles.SelectedItem)
+    End Function
+
+    Private Sub RefreshProfiles(selectedName As String)
+        cmbProfiles.Items.Clear()
+        cmbProfiles.Items.AddRange(ProfileService.GetProfileNames().ToArray())
+        cmbProfiles.SelectedItem = selectedName
+    End Sub
+
+    ''' <summary>
+    ''' A refused name, a name in use or a file that cannot be read or written is told to the user.
+    ''' </summary>
+    Private Sub RunProfileAction(action As Action)
         Try
-            AppSettingsService.Save(settings)
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
-            ShowMessage("The settings could not be saved: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            action()
+        Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is Text.Json.JsonException
+            ShowMessage(ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 

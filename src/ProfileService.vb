@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Text.Json
-
 ''' <summary>
 ''' Saved copy profiles, one JSON file each, in a Profiles folder beside the settings file.
 ''' </summary>

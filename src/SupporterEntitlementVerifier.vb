@@ -1,7 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Text
-Imports System.Text.Json
-
 ''' <summary>
 ''' Checks a Supporter entitlement that the website signed: base64url(payload JSON) & "." &
 ''' base64url(signature), the signature being RSA PKCS#1 v1.5 with SHA-256 over the first part.

@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Text
-
 Public Class AccountStoreAndVerifierTests
     Private Shared Function Base64Url(bytes As Byte()) As String
         Return Convert.ToBase64String(bytes).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)

@@ -38,6 +38,9 @@ Public Class MainFormTests
                     Assert.Equal("Free Edition", form.lblEdition.Text)
                     Assert.True(form.txtDestinations(1).Enabled)
                     Assert.False(form.txtDestinations(2).Enabled)
+                    Assert.False(form.btnSaveProfile.Enabled)
+                    Assert.False(form.cmbProfiles.Enabled)
+                    Assert.False(form.btnAdvancedOptions.Enabled)
                     form.txtSource.Text = source
                     form.txtDestinations(2).Text = destination
                     form.chkSkipDestinations(2).Checked = False

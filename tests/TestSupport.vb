@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ' The windows of these tests share one display and the settings folder, so tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -61,9 +59,41 @@ Friend Class TestMainForm
     Friend ReadOnly Messages As New List(Of String)
     Friend Answer As DialogResult = DialogResult.OK
 
+    ''' <summary>
+    ''' Fills in and closes each dialog once it is shown, as a user would.
+    ''' </summary>
+    Friend AnswerDialog As Action(Of Form)
+
     Friend Overrides Function ShowMessage(message As String, buttons As MessageBoxButtons, icon As MessageBoxIcon) As DialogResult
         Messages.Add(message)
         Return Answer
+    End Function
+
+    Friend Overrides Function ShowDialogBox(dialog As Form) As DialogResult
+        AddHandler dialog.Shown, Sub(sender, e) AnswerDialog(dialog)
+        Return MyBase.ShowDialogBox(dialog)
+    End Function
+
+    ''' <summary>
+    ''' The control of a dialog that shows the text, at any depth.
+    ''' </summary>
+    Friend Shared Function Find(Of T As Control)(parent As Control, text As String) As T
+        For Each child As Control In parent.Controls
+            If TypeOf child Is T AndAlso child.Text = text Then Return DirectCast(child, T)
+            Dim found = Find(Of T)(child, text)
+            If found IsNot Nothing Then Return found
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Answers a profile name dialog with the name, by its button.
+    ''' </summary>
+    Friend Shared Function TypeProfileName(name As String, button As String) As Action(Of Form)
+        Return Sub(dialog)
+                   dialog.Controls.OfType(Of TextBox)().Single().Text = name
+                   Find(Of Button)(dialog, button).PerformClick()
+               End Sub
     End Function
 
     ''' <summary>

@@ -31,12 +31,19 @@ Public Class MainForm
     Friend ReadOnly btnRenameProfile As New VelbedorButton()
     Friend ReadOnly btnDeleteProfile As New VelbedorButton()
     Friend ReadOnly btnAdvancedOptions As New VelbedorButton()
+    Friend ReadOnly btnAccount As New VelbedorButton()
+    Friend ReadOnly btnCheckForUpdates As New VelbedorButton()
     ''' <summary>
     ''' Holds every input, so one switch locks them all while a copy runs.
     ''' </summary>
     Private ReadOnly pnlInputs As New Panel()
 
     Private ReadOnly accountService As VelbedorAccountService
+    Private ReadOnly updateService As IUpdateService
+    ''' <summary>
+    ''' Saves the account's last-seen time once a minute, so that a clock set back shows.
+    ''' </summary>
+    Private ReadOnly clockTimer As New Timer() With {.Interval = 60000}
     Private entitlements As New ProductEntitlements()
     ''' <summary>
     ''' The advanced options are kept from the settings and saved with them again.
@@ -51,6 +58,9 @@ Public Class MainForm
 
     Public Sub New()
         accountService = New VelbedorAccountService(New VelbedorAccountStore(), New HttpClient(), Function() DateTimeOffset.UtcNow)
+        ' VELBEDOR_WEBSITE, when set, names the website that answers the update check too.
+        Dim website As String = Environment.GetEnvironmentVariable("VELBEDOR_WEBSITE")
+        updateService = If(website Is Nothing, DirectCast(New LocalUpdateService(), IUpdateService), New HttpUpdateService(website))
         SuspendLayout()
         Text = "Velbedor WoW Mover"
         StartPosition = FormStartPosition.CenterScreen
@@ -64,7 +74,7 @@ Public Class MainForm
         AutoScaleDimensions = New SizeF(96.0F, 96.0F)
         AutoScaleMode = AutoScaleMode.Dpi
         ResumeLayout(True)
-        ApplyEntitlements(New ProductEntitlements With {.IsSupporter = accountService.GetStatus().IsSupporter})
+        ApplyAccountEntitlements()
     End Sub
 
     Private Sub BuildInterface()
@@ -73,6 +83,14 @@ Public Class MainForm
         lblEdition.Font = New Font("Segoe UI Semibold", 11.0F)
         lblEdition.ForeColor = ThemeColors.Accent
         Controls.Add(lblEdition)
+        ConfigureButton(btnCheckForUpdates, "Check for Updates", 620, 22, 150, Me)
+        ConfigureButton(btnAccount, "Account", 780, 22, 116, Me)
+        AddHandler btnCheckForUpdates.Click, AddressOf CheckForUpdatesClicked
+        AddHandler btnAccount.Click, AddressOf AccountClicked
+        ' StatusChanged may come off the UI thread, so the entitlements are applied on it.
+        AddHandler accountService.StatusChanged, Sub(a, e) BeginInvoke(New Action(AddressOf ApplyAccountEntitlements))
+        AddHandler clockTimer.Tick, Sub(a, e) accountService.CheckpointClock()
+        AddHandler FormClosed, Sub(a, e) clockTimer.Dispose()
 
         pnlInputs.SetBounds(0, 80, 920, 490)
         Controls.Add(pnlInputs)
@@ -166,6 +184,10 @@ Public Class MainForm
         container.Controls.Add(button)
     End Sub
 
+    Private Sub ApplyAccountEntitlements()
+        ApplyEntitlements(New ProductEntitlements With {.IsSupporter = accountService.GetStatus().IsSupporter})
+    End Sub
+
     ''' <summary>
     ''' Shows the edition and enables only the destination rows and features that it allows.
     ''' </summary>
@@ -207,6 +229,32 @@ Public Class MainForm
     Private Sub MainFormLoad(sender As Object, e As EventArgs)
         FillWindow(AppSettingsService.Load())
         RunProfileAction(Sub() RefreshProfiles(Nothing))
+        accountService.CheckpointClock()
+        clockTimer.Start()
+    End Sub
+
+    Private Sub AccountClicked(sender As Object, e As EventArgs)
+        Using dialog As New VelbedorAccountForm(accountService)
+            ShowDialogBox(dialog)
+        End Using
+        ApplyAccountEntitlements()
+    End Sub
+
+    Private Async Sub CheckForUpdatesClicked(sender As Object, e As EventArgs)
+        btnCheckForUpdates.Enabled = False
+        Try
+            Dim currentVersion As String = My.Application.Info.Version.ToString()
+            Dim update As UpdateInfo = Await Task.Run(Function() updateService.CheckForUpdatesAsync("velbedor-wow-mover", currentVersion, "Stable", Threading.CancellationToken.None))
+            If update.UpdateAvailable Then
+                ShowMessage($"Version {update.LatestVersion} is available; this is version {update.CurrentVersion}.{Environment.NewLine}Download it from {update.DownloadUrl}", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Else
+                ShowMessage($"Version {update.CurrentVersion} is the latest version.", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            End If
+        Catch ex As Exception
+            ShowMessage("The update check failed: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            btnCheckForUpdates.Enabled = True
+        End Try
     End Sub
 
     Private Sub FillWindow(settings As AppSettings)

@@ -7,7 +7,8 @@ Imports System.Text.Json
 Imports System.Threading
 
 Public NotInheritable Class VelbedorAccountService
-    Private Const Website As String = "https://www.vendor.example"
+    ' VELBEDOR_WEBSITE, when set, points this at another website, such as a local stand-in.
+    Private Shared ReadOnly Website As String = If(Environment.GetEnvironmentVariable("VELBEDOR_WEBSITE"), "https://www.vendor.example")
 
     Private ReadOnly store As VelbedorAccountStore
     Private ReadOnly http As HttpClient

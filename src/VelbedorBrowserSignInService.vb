@@ -15,7 +15,8 @@ Imports System.Threading
 ''' the constructor is private.
 ''' </summary>
 Public NotInheritable Class VelbedorBrowserSignInService
-    Private Const Website As String = "https://wowmover.example"
+    ' VELBEDOR_WEBSITE, when set, points this at another website, such as a local stand-in.
+    Private Shared ReadOnly Website As String = If(Environment.GetEnvironmentVariable("VELBEDOR_WEBSITE"), "https://wowmover.example")
     Private Const ClientId As String = "velbedor-wow-mover"
 
     Private Sub New()
@@ -39,7 +40,8 @@ Public NotInheritable Class VelbedorBrowserSignInService
                 Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
                 Dim redirectUri = $"http://127.0.0.1:{port}/velbedor/callback"
                 Dim browserUrl = $"{Website}/account/connect/?client_id={ClientId}&response_type=code&redirect_uri={Uri.EscapeDataString(redirectUri)}&state={Uri.EscapeDataString(expectedState)}&code_challenge={Uri.EscapeDataString(challenge)}&code_challenge_method=S256"
-                Process.Start(New ProcessStartInfo(browserUrl) With {.UseShellExecute = True})
+                ' Mono cannot open a URL through the shell, so on Unix xdg-open is started with it.
+                Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", browserUrl) With {.UseShellExecute = False}, New ProcessStartInfo(browserUrl) With {.UseShellExecute = True}))
 
                 Dim code = Await WaitForCodeAsync(listener, port, expectedState, timeoutSource.Token)
                 ' Listening stops once a code arrives, so no connection is accepted during the

@@ -169,3 +169,56 @@ Friend Class ProgressRecorder(Of T)
         OnReport?.Invoke(value)
     End Sub
 End Class
+
+''' <summary>
+''' A website on this machine that gives every request the same answer.
+''' </summary>
+Friend NotInheritable Class LocalWebsite
+    Implements IDisposable
+
+    Private ReadOnly listener As New HttpListener()
+    Friend ReadOnly Url As String
+    Friend RequestedPath As String
+
+    Friend Sub New(status As Integer, body As String)
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Url = $"http://127.0.0.1:{CType(probe.LocalEndpoint, IPEndPoint).Port}"
+        probe.Stop()
+        listener.Prefixes.Add(Url & "/")
+        listener.Start()
+        Task.Run(Sub()
+                     Try
+                         While True
+                             Dim context = listener.GetContext()
+                             RequestedPath = context.Request.Url.AbsolutePath
+                             Dim bytes = Encoding.UTF8.GetBytes(body)
+                             context.Response.StatusCode = status
+                             context.Response.ContentType = "application/json"
+                             context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                             context.Response.Close()
+                         End While
+                     Catch ex As Exception When TypeOf ex Is HttpListenerException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
+                     End Try
+                 End Sub)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        listener.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' Answers the account service's requests in place of the website, and keeps them.
+''' </summary>
+Friend Class FakeWebsiteHandler
+    Inherits HttpMessageHandler
+
+    Friend ReadOnly Requests As New List(Of HttpRequestMessage)
+    Friend Respond As Func(Of HttpRequestMessage, HttpResponseMessage)
+
+    Protected Overrides Function SendAsync(request As HttpRequestMessage, cancellationToken As CancellationToken) As Task(Of HttpResponseMessage)
+        Requests.Add(request)
+        Return Task.FromResult(Respond(request))
+    End Function
+End Class

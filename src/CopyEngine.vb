@@ -37,7 +37,10 @@ Public NotInheritable Class CopyEngine
         End If
 
         For Each destination As CopyDestination In plan.Destinations
-            cancellationToken.ThrowIfCancellationRequested()
+            If cancellationToken.IsCancellationRequested Then
+                result.WasCancelled = True
+                Return result
+            End If
             If destinationProgress IsNot Nothing Then
                 destinationProgress.Report(New DestinationCopyStatus With {
                     .TargetPath = destination.TargetPath,
@@ -341,11 +344,9 @@ Public NotInheritable Class CopyEngine
                             Dim sourceBytesRead As Integer = Await sourceStream.ReadAsync(sourceBuffer, 0, sourceBuffer.Length, cancellationToken).ConfigureAwait(False)
                             Dim destinationBytesRead As Integer = Await destinationStream.ReadAsync(destinationBuffer, 0, destinationBuffer.Length, cancellationToken).ConfigureAwait(False)
 
-                            If sourceBytesRead <> destinationBytesRead Then
-                                Return False
-                            End If
-
-                            If sourceBytesRead = 0 Then
+                            ' A read may return fewer bytes than asked, so the two chunks may
+                            ' differ in size. The digests see the same bytes either way.
+                            If sourceBytesRead = 0 AndAlso destinationBytesRead = 0 Then
                                 Dim sourceHash() As Byte = sourceHasher.GetHashAndReset()
                                 Dim destinationHash() As Byte = destinationHasher.GetHashAndReset()
                                 ' Both SHA-256 digests are 32 bytes, and they are compared in

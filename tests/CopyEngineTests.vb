@@ -48,6 +48,10 @@ Public Class CopyEngineTests
             Assert.Equal(0, result.FilesCopied)
             Assert.Equal(DestinationCopyState.Cancelled, states.Reports.Last().State)
             Assert.Empty(Directory.GetFiles(destination, "*", SearchOption.AllDirectories))
+
+            ' A cancel that comes before a destination is started returns the counts too.
+            Dim notStarted = Await CopyEngine.ExecuteAsync(PlanFor(source, destination, False), Nothing, cancellation.Token)
+            Assert.True(notStarted.WasCancelled)
         End Using
     End Function
 

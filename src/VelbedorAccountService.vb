@@ -231,11 +231,11 @@ Public NotInheritable Class VelbedorAccountService
 
             ' Revocation is limited to 10 seconds. Its failures are ignored because the local
             ' sign-out has already happened.
-            Using revokeClient As New CancellationTokenSource(TimeSpan.FromSeconds(10))
+            Using revokeTimeout As New CancellationTokenSource(TimeSpan.FromSeconds(10))
                 Try
                     Using request As New HttpRequestMessage(HttpMethod.Post, Website & "/api/desktop/logout/")
                         request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", revokedToken)
-                        Using response = Await http.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, revokeClient.Token)
+                        Using response = Await http.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, revokeTimeout.Token)
                         End Using
                     End Using
                 Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is OperationCanceledException OrElse TypeOf ex Is IOException

@@ -88,9 +88,9 @@ Public Class MainForm
         AddHandler btnCheckForUpdates.Click, AddressOf CheckForUpdatesClicked
         AddHandler btnAccount.Click, AddressOf AccountClicked
         ' StatusChanged may come off the UI thread, so the entitlements are applied on it.
-        AddHandler accountService.StatusChanged, Sub(a, e) BeginInvoke(New Action(AddressOf ApplyAccountEntitlements))
-        AddHandler clockTimer.Tick, Sub(a, e) accountService.CheckpointClock()
-        AddHandler FormClosed, Sub(a, e) clockTimer.Dispose()
+        AddHandler accountService.StatusChanged, Sub(sender, e) BeginInvoke(New Action(AddressOf ApplyAccountEntitlements))
+        AddHandler clockTimer.Tick, Sub(sender, e) accountService.CheckpointClock()
+        AddHandler FormClosed, Sub(sender, e) clockTimer.Dispose()
 
         pnlInputs.SetBounds(0, 80, 920, 490)
         Controls.Add(pnlInputs)
@@ -114,7 +114,7 @@ Public Class MainForm
         AddLabel("Source folder", 24, 50)
         txtSource.SetBounds(24, 74, 740, 27)
         ConfigureButton(btnBrowseSource, "Browse", 776, 70, 120, pnlInputs)
-        AddHandler btnBrowseSource.Click, Sub(a, e) BrowseFolder(txtSource)
+        AddHandler btnBrowseSource.Click, Sub(sender, e) BrowseFolder(txtSource)
 
         ConfigureCheckBox(chkCopyAddOns, "Copy AddOns", 24, 114)
         ConfigureCheckBox(chkCopyWtf, "Copy WTF", 200, 114)
@@ -131,7 +131,7 @@ Public Class MainForm
             txtDestinations(index) = pathBox
             btnBrowseDestinations(index) = New VelbedorButton()
             ConfigureButton(btnBrowseDestinations(index), "Browse", 620, rowTop - 4, 100, pnlInputs)
-            AddHandler btnBrowseDestinations(index).Click, Sub(a, e) BrowseFolder(pathBox)
+            AddHandler btnBrowseDestinations(index).Click, Sub(sender, e) BrowseFolder(pathBox)
             chkSkipDestinations(index) = New CheckBox()
             ConfigureCheckBox(chkSkipDestinations(index), "Skip", 732, rowTop)
             lblDestinationStates(index) = AddLabel(String.Empty, 800, rowTop + 3)
@@ -158,7 +158,7 @@ Public Class MainForm
         btnCancelCopy.Enabled = False
         AddHandler btnStartCopy.Click, AddressOf StartCopyClicked
         ' The null-conditional covers a click that lands after the copy has ended.
-        AddHandler btnCancelCopy.Click, Sub(a, e) copyCancellation?.Cancel()
+        AddHandler btnCancelCopy.Click, Sub(sender, e) copyCancellation?.Cancel()
         AddHandler Load, AddressOf MainFormLoad
         AddHandler FormClosing, AddressOf MainFormClosing
     End Sub

@@ -68,11 +68,11 @@ Public Class VelbedorAccountForm
         AddHandler btnSignOut.Click, AddressOf SignOutClicked
         ' The null-conditional covers a click that lands after the action has finished and the
         ' source is cleared.
-        AddHandler btnCancelAction.Click, Sub(a, e) operation?.Cancel()
-        AddHandler btnClose.Click, Sub(a, e) Close()
+        AddHandler btnCancelAction.Click, Sub(sender, e) operation?.Cancel()
+        AddHandler btnClose.Click, Sub(sender, e) Close()
         ' Removed on FormClosed, so the service stops holding a reference to this form.
         AddHandler service.StatusChanged, AddressOf ServiceStatusChanged
-        AddHandler statusTimer.Tick, Sub(a, e) RefreshStatusView()
+        AddHandler statusTimer.Tick, Sub(sender, e) RefreshStatusView()
         AddHandler FormClosing, AddressOf AccountFormClosing
         AddHandler FormClosed, AddressOf AccountFormClosed
 

@@ -795,7 +795,7 @@ Public Class VelbedorProgressBar
         ' occurs.
         Dim range As Integer = _maximum - _minimum
         If range > 0 AndAlso _value > _minimum Then
-            Dim ratio As Double = CDbl(_value - _minimum) / CDbl(range)
+            Dim ratio As Double = (_value - _minimum) / range
             ' The fill spans the inside of the 1 px border. Width 300 at Value 50 of 0..100 gives
             ' 298 * 0.5 = 149 px.
             Dim fillWidth As Integer = CInt((Width - 2) * ratio)
